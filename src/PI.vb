@@ -161,17 +161,17 @@ Public Class PI
                 Select Case .ImportRRP
                     Case enumSelectedPrice.NotApplicable
                         ImportRRPTo = "N/A"
-                    Case enumSelectedPrice.StandardCostPrice
+                    Case enumSelectedPrice.RecommendedRetailPrice
                     Case Else
                         ' The enum's integer value picks the selling-price column, e.g. a value of
-                        ' 3 maps to StkSelling3. StandardCostPrice keeps the StkRRP default.
+                        ' 3 maps to StkSelling3. RecommendedRetailPrice keeps the StkRRP default.
                         ImportRRPTo = String.Format("StkSelling{0}", CInt(moPluginSetting.ImportRRP))
                 End Select
                 Select Case .ImportSelling1
                     Case enumSelectedPrice.NotApplicable
                         ImportSelling1To = "N/A"
-                    Case enumSelectedPrice.StandardCostPrice
-                        ' StandardCostPrice maps to StkRRP, and SellingPrice1 keeps the
+                    Case enumSelectedPrice.RecommendedRetailPrice
+                        ' RecommendedRetailPrice maps to StkRRP, and SellingPrice1 keeps the
                         ' StkSelling1 default.
                         ImportSelling1To = "StkRRP"
                     Case enumSelectedPrice.SellingPrice1
@@ -354,14 +354,14 @@ Public Class PI
                     Select Case .ExportRRP
                         Case enumSelectedPrice.NotApplicable
                             ExportRRPFrom = "N/A"
-                        Case enumSelectedPrice.StandardCostPrice
+                        Case enumSelectedPrice.RecommendedRetailPrice
                         Case Else
                             ExportRRPFrom = "StkSelling" & CInt(.ExportRRP)
                     End Select
                     Select Case .ExportSelling1
                         Case enumSelectedPrice.NotApplicable
                             ExportSelling1From = "N/A"
-                        Case enumSelectedPrice.StandardCostPrice
+                        Case enumSelectedPrice.RecommendedRetailPrice
                             ExportSelling1From = "StkRRP"
                         Case enumSelectedPrice.SellingPrice1
                         Case Else
