@@ -112,7 +112,7 @@ Public Class PITests
         Dim Confirm As Boolean = False
         AddHandler oPlugin.PropertyGridSettings, Sub(sender, e)
                                                      DirectCast(sender, clsPluginSettings).NominalCOGSDefault = "5000"
-                                                     e.Cancel = Not Confirm
+                                                     If Confirm Then e.Cancel = False
                                                  End Sub
         Dim oItem = oPlugin.ContextMenuStrip.Items.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Settings")
         oItem.PerformClick()
