@@ -346,9 +346,9 @@ Public Class PI
             Dim ExportRRPFrom As String = "StkRRP"
             Dim ExportSelling1From As String = "StkSelling1"
             Dim ExportRRPSurcharge As Double = 0
-            Dim ExportRRPRate As Double = 0
+            Dim ExportRRPRate As Double = 1
             Dim ExportSelling1Surcharge As Double = 0
-            Dim ExportSelling1Rate As Double = 0
+            Dim ExportSelling1Rate As Double = 1
             If moPluginSetting IsNot Nothing Then
                 With moPluginSetting
                     Select Case .ExportRRP

@@ -165,9 +165,11 @@ Public Class PITests
     End Sub
 
     <Fact>
-    Public Sub Export_WithNoFileChosen_SaysSo()
-        Setting = New clsPluginSettings().SerializeToXML
-        Dim Seen = AnswerForms(Sub() NewPlugin().ExportTransaction(StockExport(), "EXP2"), Sub(oForm) oForm.Close())
+    Public Sub Export_WithNoSettingsAndNoFileChosen_KeepsPrices_AndSaysSo()
+        Setting = Nothing
+        Dim Data = StockExport()
+        Dim Seen = AnswerForms(Sub() NewPlugin().ExportTransaction(Data, "EXP2"), Sub(oForm) oForm.Close())
+        Assert.Equal({"10", "8"}, {Data...<StkRRP>.Value, Data...<StkSelling1>.Value})
         Assert.Equal(2, Seen.Count)
         Assert.Contains("MessageBox", Seen(1))
         Assert.Empty(Directory.GetFiles(TempDir))
