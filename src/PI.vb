@@ -123,7 +123,7 @@ Public Class PI
             Throw New J2Errors.myAppException("File Identifier '" & FileIdentifier & "' does not match!" & vbCrLf & "Please ensure file originates from the correct supplier.")
         End If
         Dim pppData As XElement = <Transaction2></Transaction2>
-        ' The file must contain a Transaction element, and at 127 a StockBC element. Without them,
+        ' The file must contain a Transaction element and a StockBC element. Without them,
         ' Elements is called on Nothing.
         For Each TDoc As XElement In xDoc.Element("Transaction").Elements
             Select Case TDoc.Name.LocalName.ToUpperInvariant
