@@ -192,8 +192,8 @@ Public Class PI
         For Each pppSRow As XElement In xDoc.<Stocks>.DefaultIfEmpty(<Stocks></Stocks>).Single.<Row>.DefaultIfEmpty(<Row></Row>)
             ' A missing price becomes a negative placeholder, so the "> 0" tests below skip the
             ' surcharge and ratio and write no price element for it.
-            XElmStkRRP = CDbl(pppSRow.<StkRRP>.DefaultIfEmpty(<StrRRP>-999999</StrRRP>).Value)
-            XElmStkSelling1 = CDbl(pppSRow.<StkSelling1>.DefaultIfEmpty(<StkSelling1>-9999909</StkSelling1>).Value)
+            XElmStkRRP = CDbl(pppSRow.<StkRRP>.DefaultIfEmpty(<StkRRP>-999999</StkRRP>).Value)
+            XElmStkSelling1 = CDbl(pppSRow.<StkSelling1>.DefaultIfEmpty(<StkSelling1>-999999</StkSelling1>).Value)
             ' Both source prices are removed before being re-added under the mapped name, so a row
             ' never keeps both the original and the mapped element.
             pppSRow.<StkRRP>.Remove()
