@@ -406,22 +406,21 @@ Public Class PI
             ' The file is written only when the user confirms a non-empty file name. Otherwise
             ' nothing is saved.
             If dlgSFI.ShowDialog() = DialogResult.OK AndAlso dlgSFI.FileName <> "" Then
-                Dim oFileStream = DirectCast(dlgSFI.OpenFile, FileStream)
+                Dim oFileStream = dlgSFI.OpenFile
                 xmlExportData.Save(oFileStream)
                 oFileStream.Close()
             Else
                 MsgBox("No File Chosen")
             End If
         Catch ex As Exception
-            Dim captureErr As EventLog = Nothing
-            J2Logs.modLog.LogError(ex, captureErr, 0)
+            J2Logs.modLog.LogError(ex, Nothing, 0)
             ErrorMsg(String.Format("Plugin {0} captured an exception while" & vbCrLf & "Executing the Export Transactions To BRILADEX!", Name), "", Nothing, DialogueIcon.Error)
             ' On failure, the export XML is copied to the clipboard so the data is not lost.
             My.Computer.Clipboard.SetText(xmlExportData.ToString)
             If Utility.DebugMode Then
                 ErrorMsg(ex.Message, "", Nothing, DialogueIcon.Error)
                 ' In debug mode, execution breaks into an attached debugger here.
-                If Utility.DebugMode Then Stop
+                Stop
             End If
         End Try
     End Sub
